@@ -48,45 +48,37 @@ Namespace Global.ZalvaRen.Cimera.Common
             mzDbInfo = rzDbInfo
         End Sub
 
-        Private Function Failed(ByVal rexcException As Exception, ByVal rstrCaller As String, ByRef rzErr As ErrorInfo) As Integer
-            Return rzErr.AddError(New CimeraError("CDB001E", "Database " & mzDbInfo.Name & " failed in " & rstrCaller & ": " & rexcException.Message))
+        ''' <summary>
+        ''' Runs one step. A failure is recorded, naming the caller, unless the call is quiet; either
+        ''' way its code is returned.
+        ''' </summary>
+        Private Function Run(ByVal rzStep As Action, ByVal rblnQuiet As Boolean, ByVal rstrCaller As String, ByRef rzErr As ErrorInfo) As Integer
+            Try
+                rzStep()
+                Return 0
+            Catch lexcException As Exception
+                If rblnQuiet Then Return 8
+                Return rzErr.AddError(New CimeraError("CDB001E", "Database " & mzDbInfo.Name & " failed in " & rstrCaller & ": " & lexcException.Message))
+            End Try
         End Function
 
         Public Function Connect(ByRef rzErr As ErrorInfo) As Integer
-            Try
-                mzConnection = UI.JetConnection.Open(mzDbInfo.ConnectString)
-                Return 0
-            Catch lexcException As Exception
-                Return Failed(lexcException, "DBAccessor::Connect", rzErr)
-            End Try
+            Return Run(Sub() mzConnection = UI.JetConnection.Open(mzDbInfo.ConnectString), False, "DBAccessor::Connect", rzErr)
         End Function
 
         Public Function Disconnect(ByRef rzErr As ErrorInfo) As Integer
-            Try
-                mzConnection.Close()
-                Return 0
-            Catch lexcException As Exception
-                Return Failed(lexcException, "DBAccessor::Disconnect", rzErr)
-            End Try
+            Return Run(Sub() mzConnection.Close(), False, "DBAccessor::Disconnect", rzErr)
         End Function
 
         Public Function StartTransaction(ByRef rzErr As ErrorInfo) As Integer
-            Try
-                mzTransaction = mzConnection.BeginTransaction()
-                Return 0
-            Catch lexcException As Exception
-                Return Failed(lexcException, "DBAccessor::StartTransaction", rzErr)
-            End Try
+            Return Run(Sub() mzTransaction = mzConnection.BeginTransaction(), False, "DBAccessor::StartTransaction", rzErr)
         End Function
 
         Public Function CommitTransaction(ByRef rzErr As ErrorInfo) As Integer
-            Try
-                mzTransaction.Commit()
-                mzTransaction = Nothing
-                Return 0
-            Catch lexcException As Exception
-                Return Failed(lexcException, "DBAccessor::CommitTransaction", rzErr)
-            End Try
+            Return Run(Sub()
+                           mzTransaction.Commit()
+                           mzTransaction = Nothing
+                       End Sub, False, "DBAccessor::CommitTransaction", rzErr)
         End Function
 
         Private Function NewCommand(ByVal rstrCommand As String) As IDbCommand
@@ -96,27 +88,15 @@ Namespace Global.ZalvaRen.Cimera.Common
             Return lzCommand
         End Function
 
-        ''' <summary>
-        ''' A quiet call returns the failure's code without recording it.
-        ''' </summary>
         Public Function ExecuteCommand(ByVal rstrCommand As String, ByVal rblnQuiet As Boolean, ByVal rstrCaller As String, ByRef rzErr As ErrorInfo) As Integer
-            Try
-                NewCommand(rstrCommand).ExecuteNonQuery()
-                Return 0
-            Catch lexcException As Exception
-                If rblnQuiet Then Return 8
-                Return Failed(lexcException, rstrCaller, rzErr)
-            End Try
+            Return Run(Sub() NewCommand(rstrCommand).ExecuteNonQuery(), rblnQuiet, rstrCaller, rzErr)
         End Function
 
         Public Function ExecuteQuery(ByVal rstrCommand As String, ByRef rrdrReader As IDataReader, ByVal rblnQuiet As Boolean, ByVal rstrCaller As String, ByRef rzErr As ErrorInfo) As Integer
-            Try
-                rrdrReader = NewCommand(rstrCommand).ExecuteReader()
-                Return 0
-            Catch lexcException As Exception
-                If rblnQuiet Then Return 8
-                Return Failed(lexcException, rstrCaller, rzErr)
-            End Try
+            Dim lrdrReader As IDataReader = Nothing
+            Dim lintRC As Integer = Run(Sub() lrdrReader = NewCommand(rstrCommand).ExecuteReader(), rblnQuiet, rstrCaller, rzErr)
+            rrdrReader = lrdrReader
+            Return lintRC
         End Function
 
     End Class

@@ -290,6 +290,7 @@ Public Class LocalCachePersistent
 
             Finally
                 If lintRC > 4 Then rzErr.AddError(CimeraUiError.CIU127(mstrLocalCacheDir & "\" & mcstrLocalCache))
+                If lintRC > 4 Then RollbackLocalCache(rzErr)
             End Try
 
             Return 0
@@ -326,7 +327,7 @@ Public Class LocalCachePersistent
                     rzErr)
             If lintRC > 4 Then Return lintRC
 
-            mzCacheDBAccessor.StartTransaction(rzErr)
+            lintRC = mzCacheDBAccessor.StartTransaction(rzErr)
             If lintRC > 4 Then
                 Return lintRC
             End If
@@ -386,6 +387,7 @@ Public Class LocalCachePersistent
 
             Finally
                 If lintRC > 4 Then rzErr.AddError(CimeraUiError.CIU255(mstrLocalCacheDir & "\" & mcstrLocalCache))
+                If lintRC > 4 Then RollbackLocalCache(rzErr)
             End Try
 
             Return 0
@@ -396,6 +398,16 @@ Public Class LocalCachePersistent
         End Try
 
     End Function
+
+    ''' <summary>
+    ''' Undoes a failed transaction and reloads the collection from the file, so that memory holds
+    ''' what the file holds.
+    ''' </summary>
+    Private Sub RollbackLocalCache(ByRef rzErr As ErrorInfo)
+        mzCacheDBAccessor.RollbackTransaction(rzErr)
+        ClearCache()
+        LoadLocalCache(rzErr)
+    End Sub
 
     ''' <summary>
     ''' Returns 4 (info) when no level is stored. Returns 0 without reading rows when the stored

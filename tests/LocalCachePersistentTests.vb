@@ -138,6 +138,26 @@ Public Class LocalCachePersistentTests
     End Sub
 
     <Fact>
+    Public Sub AFailedReloadOrUpdateLeavesTheCacheAsTheFileHoldsIt()
+        Dim lzCache As LocalCachePersistent = Started()
+        Rows("CREATE TRIGGER Fail BEFORE INSERT ON LCA WHEN NEW.LCAObjID = 'G1' BEGIN SELECT RAISE(ABORT, 'disk full'); END")
+        mzSession.Publish("DB", New Group("G1", "Design"))
+        Assert.Equal(8, lzCache.CheckForCacheUpdates(2, mzErr))
+        Assert.Equal("B1=Drawings,T1=Part", Held(lzCache))
+        Assert.Equal(3, lzCache.CacheLevel)
+
+        mzSession.Publish("DB", New Bucket("B1", "Sketches"))
+        Assert.Equal(8, lzCache.CheckForCacheUpdates(5, mzErr))
+        Assert.Equal("B1=Drawings,T1=Part", Held(lzCache))
+        Assert.Equal("CDB001E,CIU127E,CDB001E,CIU255E", MessageIDs())
+
+        Rows("DROP TRIGGER Fail")
+        Assert.Equal(0, lzCache.CheckForCacheUpdates(5, mzErr))
+        Assert.Equal("B1=Sketches,G1=Design,T1=Part", Held(lzCache))
+        Assert.Equal({"DB|5"}, Rows("SELECT * FROM LCC"))
+    End Sub
+
+    <Fact>
     Public Sub EmptyRemovesOnlyThisDatabasesRows()
         Assert.Equal(0, LocalCachePersistent.Empty("DB", mstrDir, mzErr))
         Started()

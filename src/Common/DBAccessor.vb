@@ -81,6 +81,13 @@ Namespace Global.ZalvaRen.Cimera.Common
                        End Sub, False, "DBAccessor::CommitTransaction", rzErr)
         End Function
 
+        Public Function RollbackTransaction(ByRef rzErr As ErrorInfo) As Integer
+            Return Run(Sub()
+                           mzTransaction.Rollback()
+                           mzTransaction = Nothing
+                       End Sub, False, "DBAccessor::RollbackTransaction", rzErr)
+        End Function
+
         Private Function NewCommand(ByVal rstrCommand As String) As IDbCommand
             Dim lzCommand As IDbCommand = mzConnection.CreateCommand()
             lzCommand.CommandText = rstrCommand

@@ -32,7 +32,7 @@ Public Class RecentItemsList
     ''' there are no duplicates and the newest entry is at index 0. The list is capped at 100 by
     ''' dropping from the end.
     ''' </summary>
-    Public Sub [Add](ByRef rstrObjectID As String)
+    Public Sub Add(ByRef rstrObjectID As String)
         If rstrObjectID = "" Then Exit Sub
         If Not rstrObjectID.StartsWith("CI") Then Exit Sub
 

@@ -445,11 +445,9 @@ Public Class LocalCachePersistent
                 Return lintRC
             End If
             Do While lrdrCacheObjects.Read()
-                Dim lzCacheObject As CacheObject
                 ' A row whose class name is not recognised throws here, which fails the whole load
                 ' and leads Start into recovery.
-                lzCacheObject = DeSerializeCacheObject(lrdrCacheObjects.GetString(1))
-                AddCacheObject(lzCacheObject)
+                AddCacheObject(DeSerializeCacheObject(lrdrCacheObjects.GetString(1)))
             Loop
 
             lrdrCacheObjects.Close()

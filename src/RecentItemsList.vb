@@ -62,9 +62,7 @@ Public Class RecentItemsList
     ''' </summary>
     Public Sub SetRecentItems(ByVal rstrRecentItemsCSV As String)
 
-        Dim lzRecentItems As KeyList
-        lzRecentItems = New KeyList(rstrRecentItemsCSV)
-        SetRecentItems(lzRecentItems)
+        SetRecentItems(New KeyList(rstrRecentItemsCSV))
 
     End Sub
 
